@@ -44,6 +44,20 @@ Partial Public Class DirectXClass : Inherits Windows.Forms.Form
         End Try
     End Function
 
+    Private Sub InitializeVertexes()
+        ' An open tube: each sector adds a bottom and a top vertex. The last sector comes back to
+        ' the angle of the first, so the tube closes and the texture wraps around it once.
+        vertexBuffer = New VertexBuffer(GetType(CustomVertex.PositionNormalTextured), intSectors * 2, device, Usage.WriteOnly, CustomVertex.PositionNormalTextured.Format, Pool.Default)
+        Dim verts(intSectors * 2 - 1) As CustomVertex.PositionNormalTextured
+        For i As Integer = 0 To intSectors - 1
+            Dim theta As Single = CSng(2 * Math.PI * i / (intSectors - 1))
+            Dim normal As New Vector3(CSng(Math.Sin(theta)), 0, CSng(Math.Cos(theta)))
+            verts(2 * i) = New CustomVertex.PositionNormalTextured(New Vector3(normal.X, -1, normal.Z), normal, CSng(i / (intSectors - 1)), 1)
+            verts(2 * i + 1) = New CustomVertex.PositionNormalTextured(New Vector3(normal.X, 1, normal.Z), normal, CSng(i / (intSectors - 1)), 0)
+        Next
+        vertexBuffer.SetData(verts, 0, LockFlags.None)
+    End Sub
+
     Private Sub SetupLights()
         Dim mtrlObj As Material
         mtrlObj.Diffuse = System.Drawing.Color.Yellow
