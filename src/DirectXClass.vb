@@ -50,10 +50,10 @@ Partial Public Class DirectXClass : Inherits Windows.Forms.Form
         vertexBuffer = New VertexBuffer(GetType(CustomVertex.PositionNormalTextured), intSectors * 2, device, Usage.WriteOnly, CustomVertex.PositionNormalTextured.Format, Pool.Default)
         Dim verts(intSectors * 2 - 1) As CustomVertex.PositionNormalTextured
         For i As Integer = 0 To intSectors - 1
-            Dim theta As Single = CSng(2 * Math.PI * i / (intSectors - 1))
-            Dim normal As New Vector3(CSng(Math.Sin(theta)), 0, CSng(Math.Cos(theta)))
-            verts(2 * i) = New CustomVertex.PositionNormalTextured(New Vector3(normal.X, -1, normal.Z), normal, CSng(i / (intSectors - 1)), 1)
-            verts(2 * i + 1) = New CustomVertex.PositionNormalTextured(New Vector3(normal.X, 1, normal.Z), normal, CSng(i / (intSectors - 1)), 0)
+            Dim u As Single = CSng(i / (intSectors - 1))
+            Dim normal As New Vector3(CSng(Math.Sin(2 * Math.PI * u)), 0, CSng(Math.Cos(2 * Math.PI * u)))
+            verts(2 * i) = New CustomVertex.PositionNormalTextured(New Vector3(normal.X, -1, normal.Z), normal, u, 1)
+            verts(2 * i + 1) = New CustomVertex.PositionNormalTextured(New Vector3(normal.X, 1, normal.Z), normal, u, 0)
         Next
         vertexBuffer.SetData(verts, 0, LockFlags.None)
     End Sub
