@@ -171,7 +171,7 @@ Partial Public Class DirectXClass : Inherits Windows.Forms.Form
     End Sub
     Protected Overrides Sub OnKeyPress(ByVal e As System.Windows.Forms.KeyPressEventArgs)
         ' Escape arrives as character 27, which equals Keys.Escape.
-        If Convert.ToInt16(Convert.ToByte(e.KeyChar)) = Convert.ToInt16(Keys.Escape) Then
+        If Convert.ToInt32(e.KeyChar) = Convert.ToInt32(Keys.Escape) Then
             Me.Close()
         End If
     End Sub

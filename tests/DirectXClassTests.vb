@@ -74,8 +74,10 @@ Public Class DirectXClassTests : Implements IDisposable
     <Fact>
     Public Sub EscapeAloneClosesTheWindowAndStopsTheTimer()
         Start()
-        Run("OnKeyPress", New KeyPressEventArgs("q"c))
-        Assert.True(form.Created)
+        For Each other In {"q"c, ChrW(&H436)}
+            Run("OnKeyPress", New KeyPressEventArgs(other))
+            Assert.True(form.Created)
+        Next
         Run("OnKeyPress", New KeyPressEventArgs(ChrW(27)))
         Assert.False(form.Created)
         Assert.False(DirectCast(Member(form, "tmrAnimation"), Timer).Enabled)
