@@ -171,7 +171,7 @@ Partial Public Class DirectXClass : Inherits Windows.Forms.Form
     End Sub
     Protected Overrides Sub OnKeyPress(ByVal e As System.Windows.Forms.KeyPressEventArgs)
         ' Escape arrives as character 27, which equals Keys.Escape.
-        If Convert.ToInt32(e.KeyChar) = Convert.ToInt32(Keys.Escape) Then
+        If Convert.ToInt32(e.KeyChar) = Keys.Escape Then
             Me.Close()
         End If
     End Sub
@@ -179,58 +179,58 @@ Partial Public Class DirectXClass : Inherits Windows.Forms.Form
         ' Flags are set on key-down and cleared on key-up, so a held key keeps acting on every
         ' tick.
         Select Case e.KeyValue
-            Case CShort(Keys.Up)
+            Case Keys.Up
                 boolUp = True
-            Case CShort(Keys.Down)
+            Case Keys.Down
                 boolDown = True
-            Case CShort(Keys.Right)
+            Case Keys.Right
                 boolRight = True
-            Case CShort(Keys.Left)
+            Case Keys.Left
                 boolLeft = True
-            Case CShort(Keys.W)
+            Case Keys.W
                 boolW = True
-            Case CShort(Keys.S)
+            Case Keys.S
                 boolS = True
-            Case CShort(Keys.D)
+            Case Keys.D
                 boolD = True
-            Case CShort(Keys.A)
+            Case Keys.A
                 boolA = True
-            Case CShort(Keys.Z)
+            Case Keys.Z
                 boolZ = True
-            Case CShort(Keys.X)
+            Case Keys.X
                 boolX = True
-            Case CShort(Keys.E)
+            Case Keys.E
                 boolE = True
-            Case CShort(Keys.R)
+            Case Keys.R
                 boolR = True
         End Select
     End Sub
 
     Protected Overrides Sub OnKeyUp(ByVal e As System.Windows.Forms.KeyEventArgs)
         Select Case e.KeyValue
-            Case CShort(Keys.Up)
+            Case Keys.Up
                 boolUp = False
-            Case CShort(Keys.Down)
+            Case Keys.Down
                 boolDown = False
-            Case CShort(Keys.Right)
+            Case Keys.Right
                 boolRight = False
-            Case CShort(Keys.Left)
+            Case Keys.Left
                 boolLeft = False
-            Case CShort(Keys.W)
+            Case Keys.W
                 boolW = False
-            Case CShort(Keys.S)
+            Case Keys.S
                 boolS = False
-            Case CShort(Keys.D)
+            Case Keys.D
                 boolD = False
-            Case CShort(Keys.A)
+            Case Keys.A
                 boolA = False
-            Case CShort(Keys.Z)
+            Case Keys.Z
                 boolZ = False
-            Case CShort(Keys.X)
+            Case Keys.X
                 boolX = False
-            Case CShort(Keys.E)
+            Case Keys.E
                 boolE = False
-            Case CShort(Keys.R)
+            Case Keys.R
                 boolR = False
         End Select
     End Sub
