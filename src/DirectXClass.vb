@@ -29,7 +29,7 @@ Partial Public Class DirectXClass : Inherits Windows.Forms.Form
                    DeviceType.Hardware, _
                          Me, _
                          CreateFlags.SoftwareVertexProcessing, _
-                         New Microsoft.DirectX.Direct3D.PresentParameters() {presentParams})
+                         presentParams)
 
             ' The texture path is resolved three folders above the executable's folder.
             Me.texture = TextureLoader.FromFile(device, Application.StartupPath & "\..\..\..\Texture.jpg")
