@@ -78,7 +78,7 @@ Public Class DirectXClassTests : Implements IDisposable
             Run("OnKeyPress", New KeyPressEventArgs(other))
             Assert.True(form.Created)
         Next
-        Run("OnKeyPress", New KeyPressEventArgs(ChrW(27)))
+        Run("OnKeyPress", New KeyPressEventArgs(ChrW(Keys.Escape)))
         Assert.False(form.Created)
         Assert.False(DirectCast(Member(form, "tmrAnimation"), Timer).Enabled)
     End Sub
